@@ -33,7 +33,7 @@ Public Class frmErrorDisplay
         Me.btnOK.Top = 170
         Me.lblCustomMsg.Top = 140
 
-        Do While iArrayIndex < UBound(sErrorList)
+        Do While iArrayIndex <= UBound(sErrorList)
 
             ' lblErrorMsgAUTO is hidden and AutoSize, so setting its text only measures the
             ' message's natural width at the same font.

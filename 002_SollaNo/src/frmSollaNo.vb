@@ -58,6 +58,7 @@ Public Class frmSollaNo
                 MsgBox("Unable to locate SollaNo.cfg. Exiting Program.")
                 m_fCloseProgram = True
                 Me.Close()
+                Exit Sub
             End If
 
             m_sDBServer = cCFG.GetVal("DatabaseServer")
