@@ -1,10 +1,12 @@
 #!/usr/bin/env bash
-# README's start commands: bash start.sh sollano | zendafen | stop-zendafen
-# Each starts the SQL Server stand-in first when nothing answers on its port. What they keep (the
-# stand-in's database, logs, ZendaFen's lock file, the mails and the event log) goes to run/.
+# README's start commands: bash start.sh sollano | zendafen | stop-zendafen | install-zendafen
+# Each program starts the SQL Server stand-in first when nothing answers on its port, and ZendaFen the
+# SMTP server too. What they keep (the stand-in's database, logs, ZendaFen's lock file, the mails and
+# the event log) goes to run/.
 set -eu
 cd "$(dirname "$0")"
-run=$PWD/run
+root=$PWD
+run=$root/run
 mkdir -p "$run"
 
 standin() {
@@ -22,7 +24,24 @@ case "${1:-}" in
     dotnet build -v q 002_SollaNo/src
     cd 002_SollaNo/src/bin/Debug/net48
     exec mono SollaNo.exe ;;
+  zendafen)
+    standin
+    if ! (exec 3<>/dev/tcp/localhost/25) 2>/dev/null; then
+      mkdir -p "$run/mail/cur" "$run/mail/new" "$run/mail/tmp"
+      nohup /usr/bin/python3 -m aiosmtpd -n -l localhost:25 -c aiosmtpd.handlers.Mailbox "$run/mail" > "$run/smtp.log" 2>&1 &
+      until (exec 3<>/dev/tcp/localhost/25) 2>/dev/null; do sleep 0.2; done
+    fi
+    dotnet build -v q 003_ZendaFen/src
+    cd 003_ZendaFen/src/bin/Debug/net48
+    MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$run/eventlog" ODBCINI="$root/003_ZendaFen/src/odbc.ini" \
+      mono-service -l:"$run/zendafen.lock" ZendaFen.exe ;;
+  stop-zendafen)
+    kill "$(cat "$run/zendafen.lock")" ;;
+  install-zendafen)
+    dotnet build -v q 003_ZendaFen/src
+    cd 003_ZendaFen/src/bin/Debug/net48
+    mono /usr/lib/mono/4.5/installutil.exe ZendaFen.exe ;;
   *)
-    echo "usage: bash start.sh sollano | zendafen | stop-zendafen" >&2
+    echo "usage: bash start.sh sollano | zendafen | stop-zendafen | install-zendafen" >&2
     exit 2 ;;
 esac

@@ -306,7 +306,7 @@ GetMessageToSend_Error:
         WriteEmailToFile(oMessage.Message)
 
         If UCase(oMessage.MailFormat) = "HTML" Or _
-           UCase(oMessage.MailFormat = "TEXT") Then
+           UCase(oMessage.MailFormat) = "TEXT" Then
             If m_sLogging.Equals("VERBOSE") Then LogToEventVwr("Mail message format:" & oMessage.MailFormat)
             Select Case UCase(oMessage.MailFormat)
                 Case "HTML"
