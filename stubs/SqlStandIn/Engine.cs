@@ -24,7 +24,6 @@ sealed class Engine
     static readonly Regex CreateProcedure = new(@"^CREATE\s+PROC(?:EDURE)?\s+([\w.\[\]]+)(.*?)\bAS\s(.*)$", Options);
     static readonly Regex Exec = new(@"^EXEC(?:UTE)?\s+([\w.\[\]]+)(.*)$", Options);
     static readonly Regex Argument = new(@"\s*(?:(@\w+)\s*=\s*)?('(?:[^']|'')*'|[^,]+?)\s*(?:,|$)", Options);
-    static readonly Regex SessionSetting = new(@"^(SET|USE)\s", Options);
     static readonly Regex Top = new(@"\bSELECT\s+TOP\s*\(?\s*(\d+)\s*\)?", Options);
 
     readonly SqliteConnection db;
@@ -59,7 +58,6 @@ sealed class Engine
                     if (a.Groups[2].Value.Length > 0) arguments.Add((a.Groups[1].Value, Literal(a.Groups[2].Value, values)));
                 return CallLocked(m.Groups[1].Value, arguments);
             }
-            if (SessionSetting.IsMatch(sql)) return new Outcome();
             return Run(Translate(sql), values);
         }
     }

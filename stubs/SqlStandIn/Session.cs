@@ -28,7 +28,7 @@ sealed class Session
         {
             while (Receive(out byte type, out byte[] data))
             {
-                var w = new BinaryWriter(new MemoryStream(), Encoding.Unicode);
+                BinaryWriter w = Writer();
                 switch (type)
                 {
                     case 0x12: Prelogin(w); break;
@@ -83,14 +83,13 @@ sealed class Session
 
     void Send(byte[] message)
     {
-        byte id = 1;
-        for (int offset = 0; offset < message.Length || offset == 0; offset += PacketSize - 8, id++)
+        for (int offset = 0, id = 1; ; offset += PacketSize - 8, id++)
         {
             int length = Math.Min(PacketSize - 8, message.Length - offset);
-            bool last = offset + length >= message.Length;
-            stream.Write(new byte[] { 0x04, (byte)(last ? 1 : 0), (byte)((length + 8) >> 8), (byte)(length + 8), 0, 51, id, 0 });
+            bool last = offset + length == message.Length;
+            stream.Write(new byte[] { 0x04, (byte)(last ? 1 : 0), (byte)((length + 8) >> 8), (byte)(length + 8), 0, 51, (byte)id, 0 });
             stream.Write(message, offset, length);
-            if (last) break;
+            if (last) return;
         }
     }
 
@@ -115,14 +114,11 @@ sealed class Session
     static void Login(BinaryWriter w, byte[] data)
     {
         string database = Text(data, BitConverter.ToUInt16(data, 68), BitConverter.ToUInt16(data, 70) * 2);
-        var ack = new BinaryWriter(new MemoryStream(), Encoding.Unicode);
-        ack.Write(new byte[] { 1, 0x74, 0, 0, 4 });
-        BVarchar(ack, "SqlStandIn");
-        ack.Write(new byte[] { 16, 0, 0, 0 });
-        Token(w, 0xAD, ((MemoryStream)ack.BaseStream).ToArray());
+        // LOGINACK (TDS 7.4), then the database, the packet size and the collation.
+        Token(w, 0xAD, t => { t.Write(new byte[] { 1, 0x74, 0, 0, 4 }); BVarchar(t, "SqlStandIn"); t.Write(new byte[] { 16, 0, 0, 0 }); });
         EnvChange(w, 1, database.Length > 0 ? database : "master");
         EnvChange(w, 4, PacketSize.ToString());
-        Token(w, 0xE3, new byte[] { 7, 5 }.Concat(Collation).Append((byte)0).ToArray());
+        Token(w, 0xE3, t => { t.Write(new byte[] { 7, 5 }); t.Write(Collation); t.Write((byte)0); });
         Done(w, 0xFD, 0, 0);
     }
 
@@ -165,13 +161,12 @@ sealed class Session
             case 0x7F: return r.ReadInt64();
             case 0x3B: return (double)r.ReadSingle();
             case 0x3E: return r.ReadDouble();
-            case 0x26: case 0x68: case 0x6D: case 0x6F:   // INTN, BITN, FLTN, DATETIMN
+            case 0x26: case 0x68: case 0x6D:              // INTN, BITN, FLTN
                 r.ReadByte();
                 length = r.ReadByte();
                 if (length == 0) return DBNull.Value;
                 byte[] bytes = r.ReadBytes(length);
                 if (type == 0x6D) return length == 4 ? BitConverter.ToSingle(bytes) : BitConverter.ToDouble(bytes);
-                if (type == 0x6F) return DateTime(bytes, length);
                 return length switch { 1 => (long)bytes[0], 2 => (long)BitConverter.ToInt16(bytes), 4 => (long)BitConverter.ToInt32(bytes), _ => BitConverter.ToInt64(bytes) };
             case 0xA7: case 0xAF: case 0xE7: case 0xEF:    // varchar, char, nvarchar, nchar
             case 0x23: case 0x63:                          // text, ntext
@@ -197,15 +192,6 @@ sealed class Session
             default:
                 throw new NotSupportedException("Unsupported parameter type 0x" + type.ToString("X2"));
         }
-    }
-
-    static string DateTime(byte[] b, int length)
-    {
-        var day = new DateTime(1900, 1, 1);
-        var value = length == 4
-            ? day.AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
-            : day.AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(BitConverter.ToUInt32(b, 4) * 10 / 3.0);
-        return value.ToString("yyyy-MM-dd HH:mm:ss");
     }
 
     /// <summary>Result sets, then DONE (a batch) or RETURNSTATUS and DONEPROC (an RPC).</summary>
@@ -257,18 +243,17 @@ sealed class Session
         else if (outcome.Sets.Count == 0) Done(w, 0xFD, 0x10, outcome.Affected);
     }
 
-    static void Error(BinaryWriter w, string message)
+    /// <summary>Error 50000, state 1, class 16: the client raises its own exception with the message.</summary>
+    static void Error(BinaryWriter w, string message) => Token(w, 0xAA, t =>
     {
-        var e = new BinaryWriter(new MemoryStream(), Encoding.Unicode);
-        e.Write(50000);
-        e.Write(new byte[] { 1, 16 });
-        e.Write((ushort)message.Length);
-        e.Write(message.ToCharArray());
-        BVarchar(e, "SqlStandIn");
-        BVarchar(e, "");
-        e.Write(1);
-        Token(w, 0xAA, ((MemoryStream)e.BaseStream).ToArray());
-    }
+        t.Write(50000);
+        t.Write(new byte[] { 1, 16 });
+        t.Write((ushort)message.Length);
+        t.Write(message.ToCharArray());
+        BVarchar(t, "SqlStandIn");
+        BVarchar(t, "");
+        t.Write(1);
+    });
 
     static void Done(BinaryWriter w, byte token, ushort status, long rows, ushort command = 0)
     {
@@ -278,21 +263,19 @@ sealed class Session
         w.Write(rows);
     }
 
-    static void EnvChange(BinaryWriter w, byte type, string value)
+    static void EnvChange(BinaryWriter w, byte type, string value) => Token(w, 0xE3, t => { t.Write(type); BVarchar(t, value); BVarchar(t, value); });
+
+    /// <summary>A token with its length before its body.</summary>
+    static void Token(BinaryWriter w, byte token, Action<BinaryWriter> write)
     {
-        var e = new BinaryWriter(new MemoryStream(), Encoding.Unicode);
-        e.Write(type);
-        BVarchar(e, value);
-        BVarchar(e, value);
-        Token(w, 0xE3, ((MemoryStream)e.BaseStream).ToArray());
+        BinaryWriter body = Writer();
+        write(body);
+        w.Write(token);
+        w.Write((ushort)body.BaseStream.Length);
+        w.Write(((MemoryStream)body.BaseStream).ToArray());
     }
 
-    static void Token(BinaryWriter w, byte token, byte[] body)
-    {
-        w.Write(token);
-        w.Write((ushort)body.Length);
-        w.Write(body);
-    }
+    static BinaryWriter Writer() => new(new MemoryStream(), Encoding.Unicode);
 
     static void BVarchar(BinaryWriter w, string value)
     {
