@@ -30,15 +30,10 @@ Friend Module Harness
     End Sub
 
     Friend Sub Execute(ByVal sSql As String)
-        Using oConnection As New OdbcConnection("DSN=Mugshot;UID=test;Pwd=test;")
-            oConnection.Open()
-            Using oCommand As New OdbcCommand(sSql, oConnection)
-                oCommand.ExecuteNonQuery()
-            End Using
-        End Using
+        Query(sSql)
     End Sub
 
-    ''' <summary>The first column of the first row.</summary>
+    ''' <summary>Runs the statement over the service's DSN; returns the first column of the first row.</summary>
     Friend Function Query(ByVal sSql As String) As Object
         Using oConnection As New OdbcConnection("DSN=Mugshot;UID=test;Pwd=test;")
             oConnection.Open()
