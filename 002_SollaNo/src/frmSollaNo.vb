@@ -129,7 +129,7 @@ Public Class frmSollaNo
         Dim aInfoJobList As New List(Of tJobResult)
         Dim aJobResult(0) As String
 
-        ' Re-enabled only after a pass finishes without an exception.
+        ' Stopped while a pass runs, and re-enabled when it ends, also after an exception.
         tmrMonitor.Enabled = False
 
         Me.lblStatus.Text = "Retrieving Job List..."
@@ -145,6 +145,7 @@ Public Class frmSollaNo
             m_oSQLReader = sqlComm.ExecuteReader()
 
             Dim clsJobItem As clsJobItem
+            Dim cJobList As New Collection
             While m_oSQLReader.Read()
                 clsJobItem = New clsJobItem
                 clsJobItem.JobID = CStr(m_oSQLReader(0))
@@ -153,7 +154,7 @@ Public Class frmSollaNo
                 clsJobItem.Type = Convert.ToInt32(m_oSQLReader(3))
 
                 ' The list lives across ticks, keyed by JobID. Existing entries are updated in
-                ' place so their LastMsg survives.
+                ' place so their LastMsg survives, and jobs no longer listed are dropped.
                 If m_cJobList.Contains(clsJobItem.JobID) Then
                     m_cJobList(clsJobItem.JobID).JobName = clsJobItem.JobName
                     m_cJobList(clsJobItem.JobID).MsgFrequency = clsJobItem.MsgFrequency
@@ -161,9 +162,11 @@ Public Class frmSollaNo
                 Else
                     m_cJobList.Add(clsJobItem, clsJobItem.JobID)
                 End If
+                If Not cJobList.Contains(clsJobItem.JobID) Then cJobList.Add(m_cJobList(clsJobItem.JobID), clsJobItem.JobID)
                 iCheck += 1
             End While
             m_oSQLReader.Close()
+            m_cJobList = cJobList
 
             Me.lblStatus.Text = "Processing Jobs..."
             ' Collection indexes start at 1.
@@ -243,6 +246,9 @@ Public Class frmSollaNo
             tmrMonitor.Enabled = True
 
         Catch ex As Exception
+            Me.lblStatus.Text = "Monitoring Failed..."
+            Console.WriteLine("Error: {0}", ex)
+            tmrMonitor.Enabled = True
 
         Finally
             ' The reader may already be closed by the normal path.

@@ -67,6 +67,14 @@ Public Class frmSollaNoTests
             ' The reporting jobs wait MsgFrequency hours; the next tick opens no report.
             Pump(Function() iTicks = 2)
             Assert.Equal(2, oCloser.Reports.Count)
+            ' A job that fails shows on the status line and the monitor goes on; once its row is
+            ' gone it no longer runs.
+            RunSql("INSERT INTO SollaNoJobs VALUES (34, 'Monitor', 'TestMissing', 1, 0)")
+            Pump(Function() iTicks = 3)
+            Assert.Equal("Monitoring Failed...", frmMain.lblStatus.Text)
+            RunSql("DELETE FROM SollaNoJobs WHERE JobID = 34")
+            Pump(Function() iTicks = 4)
+            Assert.Equal("Idle...", frmMain.lblStatus.Text)
         End Using
     End Sub
 

@@ -28,7 +28,7 @@ Public Class ZendaFen
 	''' Used for both the ODBC connection timeout and the command timeout, which ODBC reads in
 	''' seconds.
 	''' </summary>
-	Private m_iConnectionTimeout As Integer = 10000
+	Private m_iConnectionTimeout As Integer = 10
 
 	Private m_sDSN As String = ConfigurationSettings.AppSettings("DSN")
 	Private m_sDBUserName As String = ConfigurationSettings.AppSettings("DBUserName")
@@ -41,6 +41,9 @@ Public Class ZendaFen
   Private m_sMailFormat As String = UCase(ConfigurationSettings.AppSettings("MailFormat"))
 
   Private m_sLastError As String
+  ''' <summary>The row that the last tick took; the next tick takes the unsent row after it.</summary>
+  Private m_sLastMessageId As String = "0"
+  Private m_fStopped As Boolean = False
   Private m_ConfigPath As String = ""
   Private m_oSMTPClient As SmtpClient
 
@@ -156,11 +159,13 @@ Public Class ZendaFen
       ' The first tick comes 31 s after start. From then on each tick applies the configured
       ' interval.
       TimerProcess.Interval = 31000
+      m_fStopped = False
       TimerProcess.Enabled = True
     End Sub
     'Stops the service
     '
     Protected Overrides Sub OnStop()
+        m_fStopped = True
         TimerProcess.Enabled = False
 
         If m_sLogging.Equals("ON") Or m_sLogging.Equals("VERBOSE") Then LogToEventVwr("Service stopped")
@@ -197,7 +202,7 @@ Public Class ZendaFen
               If m_sLogging.Equals("VERBOSE") Then LogToEventVwr("Call MarkMessageSent")
 
               ' A row is marked only after a successful send, so a failed send leaves it at Sent =
-              ' 0 for the next tick. A failed mark also leaves it unsent, and it is sent again.
+              ' 0 for a later tick. A failed mark also leaves it unsent, and it is sent again.
               iRetCode = MarkMessageSent(oMessage)
               If iRetCode <> 0 Then
                 LogToEventVwr(m_sLastError)
@@ -208,8 +213,9 @@ Public Class ZendaFen
           End If
         End If
 
+        ' A tick that was running when the service stopped leaves the timer off.
         TimerProcess.Interval = m_lTimerInterval
-        TimerProcess.Enabled = True
+        TimerProcess.Enabled = Not m_fStopped
 
     End Sub
     Private Function GetMessageToSend(ByRef bMessageToSend As Boolean, _
@@ -246,13 +252,15 @@ Public Class ZendaFen
                                     ",  MailFormat" & vbNewLine & _
                                     "   FROM PELLETOMail " & _
                                     "   WHERE  " & _
-                                    " Sent = 0", oInConnection)
+                                    " Sent = 0" & _
+                                    " ORDER BY CASE WHEN Message_id > ? THEN 0 ELSE 1 END, Message_id", oInConnection)
+        oInCommand.Parameters.AddWithValue("@Message_id", m_sLastMessageId)
 
         oInCommand.CommandTimeout = m_iConnectionTimeout
         oInDataReader = oInCommand.ExecuteReader()
 
-        ' At most one row is read. Without ORDER BY, the database chooses which unsent row comes
-        ' first.
+        ' At most one row is read: the first unsent row after the one the last tick took, else the
+        ' first unsent row, so a row whose send always fails does not hold up the rows behind it.
         bMessageToSend = oInDataReader.HasRows
 
         If bMessageToSend Then
@@ -266,6 +274,7 @@ Public Class ZendaFen
             oMessage.Subject = oInDataReader.GetValue(4).ToString
             oMessage.Message = oInDataReader.GetValue(5).ToString
             oMessage.MailFormat = oInDataReader.GetValue(6).ToString
+            m_sLastMessageId = oMessage.Message_id
         End If
 
         oInConnection.Close()
@@ -277,6 +286,9 @@ Public Class ZendaFen
         Return 0
 GetMessageToSend_Error:
         m_sLastError = "Error setting message to send: " & Err.Number & " - " & Err.Description
+        If Not (oInConnection Is Nothing) Then oInConnection.Dispose()
+        If Not (oInDataReader Is Nothing) Then oInDataReader.Close()
+        If Not (oInCommand Is Nothing) Then oInCommand.Dispose()
         Return GetMessageToSend
 
     End Function
@@ -377,6 +389,8 @@ SendNetSmtpEmail_Error:
         Return 0
 MarkMessageSent_Error:
         m_sLastError = "Error marking message as sent: " & Err.Number & " - " & Err.Description
+        If Not (oConnection Is Nothing) Then oConnection.Dispose()
+        If Not (oCommand Is Nothing) Then oCommand.Dispose()
         Return MarkMessageSent
     End Function
     ''' <summary>

@@ -38,14 +38,20 @@ Public Class ZendaFenTests
     End Sub
 
     <Fact>
-    Public Sub FailedSendLeavesTheRowUnsentAndIsLogged()
-        Execute("INSERT INTO PELLETOMail (Message_id, SendToList, Subject, Message, Sent) VALUES (2, 'a@example.com', 'No server', 'Body', 0)")
+    Public Sub FailedSendLeavesTheRowUnsentAndIsLoggedAndTheNextRowGoesOut()
+        Execute("INSERT INTO PELLETOMail (Message_id, SendToList, Subject, Message, Sent) VALUES " &
+                "(2, 'not an address', 'Bad address', 'Body', 0), (6, 'a@example.com', 'Next row', 'Body', 0)")
         Dim iBefore As Integer = LogMessages().Count
-        Dim oService As ZendaFen = StartService()
-        Tick(oService)
-        StopService(oService)
+        Using oSmtp As New SmtpServer
+            Dim oService As ZendaFen = StartService()
+            Tick(oService)
+            Tick(oService)
+            StopService(oService)
+            Assert.Contains("Subject: Next row", oSmtp.Mails().Single())
+        End Using
         Assert.Contains(LogMessages().Skip(iBefore), Function(m) m.StartsWith("Error sending net smtp email"))
         Assert.Equal(0L, Query("SELECT Sent FROM PELLETOMail WHERE Message_id = 2"))
+        Assert.Equal(1L, Query("SELECT Sent FROM PELLETOMail WHERE Message_id = 6"))
     End Sub
 
     <Fact>
