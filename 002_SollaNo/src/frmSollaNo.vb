@@ -243,17 +243,16 @@ Public Class frmSollaNo
             End If
 
             Me.lblStatus.Text = "Idle..."
-            tmrMonitor.Enabled = True
 
         Catch ex As Exception
             Me.lblStatus.Text = "Monitoring Failed..."
             Console.WriteLine("Error: {0}", ex)
-            tmrMonitor.Enabled = True
 
         Finally
             ' The reader may already be closed by the normal path.
             If Not IsNothing(m_oSQLReader) AndAlso Not m_oSQLReader.IsClosed Then m_oSQLReader.Close()
             If Not IsNothing(m_oSQLConn) Then m_oSQLConn.Close()
+            tmrMonitor.Enabled = True
         End Try
     End Sub
 
