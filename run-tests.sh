@@ -13,7 +13,7 @@ fi
 dotnet build PELLETO.slnx
 
 work=$(mktemp -d)
-dotnet stubs/SqlStandIn/bin/Debug/net10.0/SqlStandIn.dll 002_SollaNo/src/SollaNo.sql 003_ZendaFen/src/ZendaFen.sql > "$work/standin.log" 2>&1 &
+dotnet stubs/SqlStandIn/bin/Debug/net10.0/SqlStandIn.dll SollaNo/src/SollaNo.sql ZendaFen/src/ZendaFen.sql > "$work/standin.log" 2>&1 &
 standin=$!
 Xvfb :97 -screen 0 1280x1024x24 > "$work/xvfb.log" 2>&1 &
 display=$!
@@ -32,5 +32,5 @@ cat > "$work/fonts.conf" <<XML
 XML
 export FONTCONFIG_FILE="$work/fonts.conf"
 
-export DISPLAY=:97 MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$work/eventlog" ODBCINI="$PWD/003_ZendaFen/src/odbc.ini"
+export DISPLAY=:97 MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$work/eventlog" ODBCINI="$PWD/ZendaFen/src/odbc.ini"
 dotnet test PELLETO.slnx --no-build
