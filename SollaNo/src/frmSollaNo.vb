@@ -144,25 +144,25 @@ Public Class frmSollaNo
             sqlComm.Parameters.AddWithValue("@StationID", If(m_sStationID, ""))
             m_oSQLReader = sqlComm.ExecuteReader()
 
-            Dim clsJobItem As clsJobItem
+            Dim oJobItem As clsJobItem
             Dim cJobList As New Collection
             While m_oSQLReader.Read()
-                clsJobItem = New clsJobItem
-                clsJobItem.JobID = CStr(m_oSQLReader(0))
-                clsJobItem.JobName = m_oSQLReader(1).ToString
-                clsJobItem.MsgFrequency = m_oSQLReader(2).ToString
-                clsJobItem.Type = Convert.ToInt32(m_oSQLReader(3))
+                oJobItem = New clsJobItem
+                oJobItem.JobID = CStr(m_oSQLReader(0))
+                oJobItem.JobName = m_oSQLReader(1).ToString
+                oJobItem.MsgFrequency = m_oSQLReader(2).ToString
+                oJobItem.Type = Convert.ToInt32(m_oSQLReader(3))
 
                 ' The list lives across ticks, keyed by JobID. Existing entries are updated in
                 ' place so their LastMsg survives, and jobs no longer listed are dropped.
-                If m_cJobList.Contains(clsJobItem.JobID) Then
-                    m_cJobList(clsJobItem.JobID).JobName = clsJobItem.JobName
-                    m_cJobList(clsJobItem.JobID).MsgFrequency = clsJobItem.MsgFrequency
-                    m_cJobList(clsJobItem.JobID).Type = clsJobItem.Type
+                If m_cJobList.Contains(oJobItem.JobID) Then
+                    m_cJobList(oJobItem.JobID).JobName = oJobItem.JobName
+                    m_cJobList(oJobItem.JobID).MsgFrequency = oJobItem.MsgFrequency
+                    m_cJobList(oJobItem.JobID).Type = oJobItem.Type
                 Else
-                    m_cJobList.Add(clsJobItem, clsJobItem.JobID)
+                    m_cJobList.Add(oJobItem, oJobItem.JobID)
                 End If
-                If Not cJobList.Contains(clsJobItem.JobID) Then cJobList.Add(m_cJobList(clsJobItem.JobID), clsJobItem.JobID)
+                If Not cJobList.Contains(oJobItem.JobID) Then cJobList.Add(m_cJobList(oJobItem.JobID), oJobItem.JobID)
                 iCheck += 1
             End While
             m_oSQLReader.Close()
@@ -179,9 +179,9 @@ Public Class frmSollaNo
                     ' The job name is run directly as a stored procedure.
                     sSQLCommand = CStr(m_cJobList(iCheck).JobName)
 
-                    Dim sqlcommResendReport As SqlCommand = New SqlClient.SqlCommand(sSQLCommand, m_oSQLConn)
-                    sqlcommResendReport.CommandType = System.Data.CommandType.StoredProcedure
-                    m_oSQLReader = sqlcommResendReport.ExecuteReader()
+                    Dim sqlCommJob As SqlCommand = New SqlClient.SqlCommand(sSQLCommand, m_oSQLConn)
+                    sqlCommJob.CommandType = System.Data.CommandType.StoredProcedure
+                    m_oSQLReader = sqlCommJob.ExecuteReader()
 
                     While m_oSQLReader.Read()
                         If m_oSQLReader(0).ToString <> "" Then
@@ -256,7 +256,7 @@ Public Class frmSollaNo
         End Try
     End Sub
 
-    Private Sub NotifyIcon1_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles nIcon.MouseDoubleClick
+    Private Sub nIcon_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles nIcon.MouseDoubleClick
         If Me.WindowState = FormWindowState.Minimized Then
             Me.Show()
             Me.WindowState = FormWindowState.Normal
