@@ -91,10 +91,9 @@ Public Class frmErrorDisplay
 
         Me.pctLogo.Visible = False
         Me.pctLogoInfo.Visible = True
-        Dim iArrayIndex As Short = 0
         Dim iYcoordinate As Integer = Me.lblErrorMsg.Top
         Dim dynamicMessageControls As New List(Of Label)
-        Dim dynamicMessageControl As New Label
+        Dim dynamicMessageControl As Label
 
         Me.Height = 250
         Me.btnOK.Top = 170
@@ -129,7 +128,6 @@ Public Class frmErrorDisplay
             Me.lblCustomMsg.Top = Me.lblCustomMsg.Top + dynamicMessageControl.Height + 10
 
             dynamicMessageControls.Add(dynamicMessageControl)
-            iArrayIndex += 1
         Next
 
         Me.Controls.AddRange(dynamicMessageControls.ToArray)
@@ -146,10 +144,9 @@ Public Class frmErrorDisplay
 
         Me.pctLogo.Visible = True
         Me.pctLogoInfo.Visible = False
-        Dim iArrayIndex As Short = 0
         Dim iYcoordinate As Integer = Me.lblErrorMsg.Top
         Dim dynamicErrorlabels As New List(Of Label)
-        Dim dynamicErrorlabel As New Label
+        Dim dynamicErrorlabel As Label
 
         Me.Height = 250
         Me.btnOK.Top = 170
@@ -182,7 +179,6 @@ Public Class frmErrorDisplay
             Me.lblCustomMsg.Top = Me.lblCustomMsg.Top + dynamicErrorlabel.Height + 10
 
             dynamicErrorlabels.Add(dynamicErrorlabel)
-            iArrayIndex += 1
         Next
 
         Me.Controls.AddRange(dynamicErrorlabels.ToArray)

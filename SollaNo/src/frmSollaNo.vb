@@ -76,7 +76,7 @@ Public Class frmSollaNo
             m_sCustomMsg = cCFG.GetVal("CustomMsg")
 
             Me.lblStatus.Text = "Verifying Configuration..."
-            Dim sSQLCommand As String = "execute " & "SollaNo_Retrieve @StationID"
+            Dim sSQLCommand As String = "execute SollaNo_Retrieve @StationID"
             Dim sqlComm As SqlCommand
             Try
                 m_oSQLConn = New SqlConnection()
@@ -139,7 +139,7 @@ Public Class frmSollaNo
             m_sSQLUser & ";Password=" & m_sSQLPassword & ";"
             m_oSQLConn.Open()
 
-            Dim sSQLCommand As String = "execute " & "SollaNo_Retrieve @StationID"
+            Dim sSQLCommand As String = "execute SollaNo_Retrieve @StationID"
             Dim sqlComm As SqlCommand = New SqlClient.SqlCommand(sSQLCommand, m_oSQLConn)
             sqlComm.Parameters.AddWithValue("@StationID", If(m_sStationID, ""))
             m_oSQLReader = sqlComm.ExecuteReader()
@@ -163,7 +163,6 @@ Public Class frmSollaNo
                     m_cJobList.Add(oJobItem, oJobItem.JobID)
                 End If
                 If Not cJobList.Contains(oJobItem.JobID) Then cJobList.Add(m_cJobList(oJobItem.JobID), oJobItem.JobID)
-                iCheck += 1
             End While
             m_oSQLReader.Close()
             m_cJobList = cJobList

@@ -399,14 +399,12 @@ MarkMessageSent_Error:
     ''' </summary>
     Private Sub LogToEventVwr(ByVal sLogText As String)
 
-        Dim objEventLog As New EventLog()
         On Error GoTo LogToEventVwr_Error
 
         If Not System.Diagnostics.EventLog.SourceExists(m_sEventVwrSource) Then
             System.Diagnostics.EventLog.CreateEventSource(m_sEventVwrSource, m_sEventVwrSource)
         End If
 
-        objEventLog.Source = m_sEventVwrSource
         EventLog.WriteEntry(m_sEventVwrSource, sLogText)
 
 LogToEventVwr_Error:
